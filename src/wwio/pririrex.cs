@@ -1,0 +1,12 @@
+namespace wwio
+{
+    public class pririrex
+    {
+        /// <summary>
+        /// Does no setup, so creating an instance has no side effects.
+        /// </summary>
+        public pririrex()
+        {
+        }
+    }
+}
