@@ -33,6 +33,19 @@ internal partial class Module1
 		return 1;
 	}
 
+	internal static int GetLastError()
+	{
+		return lastError;
+	}
+
+	internal static unsafe void* CreateMutex(void* lpMutexAttributes, int bInitialOwner, string lpName)
+	{
+		bool createdNew;
+		Mutex mutex = new Mutex(bInitialOwner != 0, lpName, out createdNew);
+		lastError = createdNew ? 0 : 183; // ERROR_ALREADY_EXISTS
+		return NewHandle(mutex);
+	}
+
 	internal static unsafe void* OpenMutex(uint dwDesiredAccess, int bInheritHandle, string lpName)
 	{
 		Mutex mutex;
