@@ -4,36 +4,6 @@ Namespace wwio
     Module Demo_wwio
 
 #Region "Deklarace funkci"
-        ''' <summary>
-        ''' Lock_ fills the RETURN_CODE flags and also returns them as an integer bit mask, with
-        ''' bits 0 to 6 in the order listed in Lock_Hlaseni. A nonzero result can still mean the
-        ''' lock worked.
-        ''' </summary>
-        Private Declare Function Lock_ Lib "wwio.dll" (ByRef ReturnCode As RETURN_CODE) As UInteger
-        Private Declare Function UnLock_ Lib "wwio.dll" () As Integer
-        Private Declare Function Existing_Driver Lib "wwio.dll" (ByRef ExistingDriver As strucEXISTING_DRIVER) As Integer
-        Private Declare Function OpenPort Lib "wwio.dll" (ByRef Port_Config As PORT_CONFIG) As Integer
-        Private Declare Function Write Lib "wwio.dll" (ByVal Port As Integer, ByVal Data As Byte) As Integer
-        Private Declare Function Write_Data Lib "wwio.dll" (ByVal Data As Byte) As Integer
-        Private Declare Function Write_Status Lib "wwio.dll" (ByVal Data As Byte) As Integer
-        Private Declare Function Write_Control Lib "wwio.dll" (ByVal Data As Byte) As Integer
-
-        Private Declare Function Read Lib "wwio.dll" (ByVal Port As Short) As Integer
-        Private Declare Function Read_Data Lib "wwio.dll" () As Integer
-        Private Declare Function Read_Status Lib "wwio.dll" () As Integer
-        Private Declare Function Read_Control Lib "wwio.dll" () As Integer
-
-        ''' <summary>
-        ''' VBByRefStr passes the string so the native side can write into it in place. It can fill
-        ''' only as many characters as the string already holds.
-        ''' </summary>
-        Private Declare Function ErrorEx Lib "wwio.dll" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef text As String) As Integer
-        Private Declare Function Error_ Lib "wwio.dll" () As Integer
-
-        Private Declare Function Wait Lib "wwio.dll" (ByVal delka As Short) As Integer
-        Private Declare Function WaitEx Lib "wwio.dll" (ByVal delka As Short) As Integer
-
-
 #End Region
 
 #Region "Nazvy struktur a enumu"
