@@ -51,7 +51,7 @@ internal partial class Module1
 		Mutex mutex;
 		if (!Mutex.TryOpenExisting(lpName, out mutex))
 		{
-			lastError = 2; // ERROR_FILE_NOT_FOUND
+			lastError = ERROR_FILE_NOT_FOUND;
 			return null;
 		}
 		return NewHandle(mutex);
