@@ -5,11 +5,12 @@ class ConvertH
         string hexString = null;
         if (0 == number)
             return "0x0";
-        if (number > 0) {
+        if (number != 0) {
             int end;
             int mod;
             do {
-                mod = number / 16;
+                // Dividing as unsigned gives a negative number the digits of its two's complement.
+                mod = (int)((uint)number / 16);
                 end = number - mod * 16;
                 number = mod;
                 if (end < 10)

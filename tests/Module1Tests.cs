@@ -33,4 +33,11 @@ public class Module1Tests
 			Assert.Equal(-1, Module1.CopyString(port.port, source));
 		Assert.Equal(new string('b', 255), new string(port.port));
 	}
+
+	[Fact]
+	public void ToHexStringGivesTheDigitsOfNegativeNumbers()
+	{
+		Assert.Equal("0x378", ConvertH.ToHexString(0x378));
+		Assert.Equal("0xFFFFFFFF", ConvertH.ToHexString(-1));
+	}
 }
