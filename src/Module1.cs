@@ -149,7 +149,7 @@ internal partial class Module1
 				ErrorKod = 1;
 				return -1;
 			}
-		else ErrorKod = 3;
+		else { ErrorKod = 3; return -1; }
 		return Adress;
 	}
 
@@ -176,7 +176,7 @@ internal partial class Module1
 				ErrorKod = 1;
 				return -1;
 			}
-		else ErrorKod = 3;
+		else { ErrorKod = 3; return -1; }
 		return Adress;
 	}
 
@@ -202,7 +202,7 @@ internal partial class Module1
 			ErrorKod = 1;
 			return -1;
 		}
-		else ErrorKod = 3;
+		else { ErrorKod = 3; return -1; }
 		return Adress;
 	}
 

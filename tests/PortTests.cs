@@ -56,7 +56,7 @@ public class PortTests : IDisposable
 
 		config = new PortConfig { port = "lpt0" };
 		Assert.Equal(3, Module1.OpenPort(ref config));
-		Assert.Equal(0, Module1.Write_Data(1));
+		Assert.Equal(-1, Module1.Write_Data(1));
 		Assert.Equal(3, Module1.Error_());
 		config = new PortConfig { port = "LPT1" };
 		Assert.Equal(4, Module1.OpenPort(ref config));
