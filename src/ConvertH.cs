@@ -17,7 +17,7 @@ class ConvertH
                 {
                     // Prepending builds the digits from most significant to least, because each
                     // division yields the lowest remaining digit.
-                    hexString = (sbyte)(end) + hexString;
+                    hexString = end + hexString;
                 }
                 else
                 {
