@@ -146,7 +146,6 @@ Namespace wwio
             Dim driver As strucEXISTING_DRIVER
             Dim rnt As Integer
             Dim KONFIG As PORT_CONFIG
-            Dim Nazev As String = 255
 
             ' With range 0 on input, adress comes back as the port's base address.
             KONFIG.range = 0
